@@ -113,14 +113,14 @@ Public Class FieldParser
 
             If il_dbtype = edbtype.Access Then
 
-                TrueCond = If(TrueCond = 0, 0, 1)
+                Dim locCond As Integer = If(TrueCond = 0, 0, 1)
 
-                lrturn = "IIf(isnull(" + Fieldname + ") = True," & TrueCond & "," + Fieldname + ")"
+                lrturn = "IIf(isnull(" + Fieldname + ") = True," & locCond & "," + Fieldname + ")"
             ElseIf il_dbtype = edbtype.Sql Then
 
-                TrueCond = If(TrueCond = 0, 0, 1)
+                Dim locCond As Integer = If(TrueCond = 0, 0, 1)
 
-                lrturn = "ISNULL(" + Fieldname + "," & TrueCond & ")"
+                lrturn = "ISNULL(" + Fieldname + "," & locCond & ")"
             End If
 
             Return lrturn
@@ -290,7 +290,7 @@ Public Class FieldParser
 
     End Function
 
-    Public Function DbDateAdd(ByVal dateinterval As Microsoft.VisualBasic.DateInterval, ByVal number As Double, ByVal value As String) As String
+    Public Function DbDateAdd(ByVal dateinterval As eDateInterval, ByVal number As Double, ByVal value As String) As String
 
         Dim lreturn As String = ""
 
@@ -309,7 +309,7 @@ Public Class FieldParser
 
     End Function
 
-    Public Function DbDatePart(ByVal dateinterval As Microsoft.VisualBasic.DateInterval, ByVal value As String) As String
+    Public Function DbDatePart(ByVal dateinterval As eDateInterval, ByVal value As String) As String
 
         Dim lreturn As String = ""
 
@@ -359,7 +359,9 @@ Public Class FieldParser
     Public Function GetServerDate() As String
 
         If il_dbtype = edbtype.Access Then
-
+            Return "DATE()"
+        ElseIf il_dbtype = edbtype.Sql Then
+            Return "GETDATE()"
         End If
 
         Return Nothing

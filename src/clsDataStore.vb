@@ -145,6 +145,8 @@ Public Class clsDataStore
             oTransaction.Commit()
             oTransaction.Dispose()
             oConnection.Dispose()
+            oConnection = Nothing
+            oTransaction = Nothing
         Catch ex As Exception
             Throw ex
         End Try
@@ -538,6 +540,15 @@ Public Class clsDataStore
             oComm.CommandText = ws_spname
             oComm.CommandType = CommandType.StoredProcedure
             oComm.Connection = oConnection
+
+            If Not IsNothing(tblParameters) Then
+                For Each locDrParameters As DataRow In tblParameters.Rows
+                    Dim locParameter As DbParameter = oComm.CreateParameter
+                    locParameter.ParameterName = locDrParameters("ParameterName")
+                    locParameter.Value = locDrParameters("ParameterValue")
+                    oComm.Parameters.Add(locParameter)
+                Next
+            End If
             oAdapter.SelectCommand = oComm
 
             locrows = oAdapter.Fill(locFillTable)
