@@ -35,7 +35,10 @@ Public Class OleDbConnection
         End Get
         Set(ByVal Value As String)
             Dim locJet As New DbConnectionStringBuilder With {.ConnectionString = Value}
-            MyBase.ConnectionString = New SqliteConnectionStringBuilder With {.DataSource = locJet("data source"), .Mode = SqliteOpenMode.ReadWrite}.ToString
+            If locJet.ContainsKey("data source") Then
+                Value = New SqliteConnectionStringBuilder With {.DataSource = locJet("data source"), .Mode = SqliteOpenMode.ReadWrite}.ToString
+            End If
+            MyBase.ConnectionString = Value
         End Set
     End Property
 
