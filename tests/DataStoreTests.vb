@@ -18,7 +18,7 @@ Public Class DataStoreTests
         Return store
     End Function
 
-    <Theory, InlineData("Access")>
+    <Theory, InlineData("Access"), InlineData("Sql")>
     Public Sub IsDBServerConnected_TrueOnlyWhenTheDatabaseExists(ByVal engine As String)
         Assert.True(wf_Store(engine).IsDBServerConnected)
         Dim missing As clsDataStore = wf_Store(engine)
@@ -26,26 +26,40 @@ Public Class DataStoreTests
         Assert.False(missing.IsDBServerConnected)
     End Sub
 
-    <Theory, InlineData("Access")>
+    <Fact>
+    Public Sub IsDBServerConnected_FalseOnAWrongPassword()
+        Dim store As clsDataStore = wf_Store("Sql")
+        store.Dbpassword = "wrong"
+        Assert.False(store.IsDBServerConnected)
+    End Sub
+
+    <Theory, InlineData("Access"), InlineData("Sql")>
     Public Sub InsertStatement_GivesTheNewIdentity(ByVal engine As String)
         Dim store As clsDataStore = wf_Store(engine)
         Assert.Equal(4L, store.InsertStatement("INSERT INTO Items (Name, Qty) VALUES ('d', 4)"))
         Assert.Equal(5L, store.InsertStatement("INSERT INTO Items (Name, Qty) VALUES ('e', 5)"))
     End Sub
 
-    <Theory, InlineData("Access")>
+    <Theory, InlineData("Access"), InlineData("Sql")>
     Public Sub UpdateStatement_GivesTheCount(ByVal engine As String)
         Assert.Equal(2, wf_Store(engine).UpdateStatement("UPDATE Items SET Qty = Qty + 1 WHERE Qty > 0"))
     End Sub
 
-    <Theory, InlineData("Access")>
+    <Theory, InlineData("Access"), InlineData("Sql")>
+    Public Sub UpdateStatement_ThrowsOnAFailedStatementAndTheNextCallWorks(ByVal engine As String)
+        Dim store As clsDataStore = wf_Store(engine)
+        Assert.ThrowsAny(Of Exception)(Function() store.UpdateStatement("UPDATE Missing SET Qty = 1"))
+        Assert.Equal(3L, CLng(store.GetSingleValue("SELECT COUNT(*) FROM Items")))
+    End Sub
+
+    <Theory, InlineData("Access"), InlineData("Sql")>
     Public Sub DeleteStatement_GivesTheCount(ByVal engine As String)
         Dim store As clsDataStore = wf_Store(engine)
         Assert.Equal(1, store.DeleteStatement("DELETE FROM Items WHERE Qty = 0"))
         Assert.Equal(2L, CLng(store.GetSingleValue("SELECT COUNT(*) FROM Items")))
     End Sub
 
-    <Theory, InlineData("Access")>
+    <Theory, InlineData("Access"), InlineData("Sql")>
     Public Sub FillStatement_GivesANewTable(ByVal engine As String)
         Dim table As DataTable = wf_Store(engine).FillStatement("SELECT Name, Qty FROM Items ORDER BY Id")
         Assert.Equal(3, table.Rows.Count)
@@ -53,7 +67,7 @@ Public Class DataStoreTests
         Assert.Equal(2L, CLng(table.Rows(1)("Qty")))
     End Sub
 
-    <Theory, InlineData("Access")>
+    <Theory, InlineData("Access"), InlineData("Sql")>
     Public Sub FillStatement_AddsToTheCallersTable(ByVal engine As String)
         Dim table As New DataTable
         table.Columns.Add("Name")
@@ -62,7 +76,7 @@ Public Class DataStoreTests
         Assert.Equal({"old", "a", "b"}, table.AsEnumerable.Select(Function(row) row("Name")))
     End Sub
 
-    <Theory, InlineData("Access")>
+    <Theory, InlineData("Access"), InlineData("Sql")>
     Public Sub CanDeleteStatements_FalseAtAPositiveCount(ByVal engine As String)
         Dim store As clsDataStore = wf_Store(engine)
         Dim queries As New Collection
@@ -73,14 +87,14 @@ Public Class DataStoreTests
         Assert.False(store.CanDeleteStatements(queries))
     End Sub
 
-    <Theory, InlineData("Access")>
+    <Theory, InlineData("Access"), InlineData("Sql")>
     Public Sub GetSingleValue_GivesTheFirstValueOrNothing(ByVal engine As String)
         Dim store As clsDataStore = wf_Store(engine)
         Assert.Equal("b", CStr(store.GetSingleValue("SELECT Name FROM Items WHERE Qty = 2")))
         Assert.Null(store.GetSingleValue("SELECT Name FROM Items WHERE Qty = 9"))
     End Sub
 
-    <Theory, InlineData("Access")>
+    <Theory, InlineData("Access"), InlineData("Sql")>
     Public Sub SpFill_RunsTheProcedureWithItsParameters(ByVal engine As String)
         Dim store As clsDataStore = wf_Store(engine)
         store.UpdateStatement("CREATE PROCEDURE ItemsBetween @low, @high AS SELECT Name FROM Items WHERE Qty BETWEEN @low AND @high ORDER BY Id")
@@ -90,12 +104,12 @@ Public Class DataStoreTests
         Assert.Equal({"a", "b"}, store.SpFill().AsEnumerable.Select(Function(row) row("Name")))
     End Sub
 
-    <Theory, InlineData("Access")>
+    <Theory, InlineData("Access"), InlineData("Sql")>
     Public Sub GetServerDate_GivesToday(ByVal engine As String)
         Assert.InRange(wf_Store(engine).GetServerDate(), Date.Today.AddDays(-1), Date.Today.AddDays(1))
     End Sub
 
-    <Theory, InlineData("Access")>
+    <Theory, InlineData("Access"), InlineData("Sql")>
     Public Sub Transaction_KeepsCommittedRowsOnly(ByVal engine As String)
         Dim store As clsDataStore = wf_Store(engine)
         store.BeginTransaction()

@@ -1,7 +1,6 @@
 ' Stand-in for the System.Data.OleDb provider with the Jet 4.0 engine (Windows only), for the
 ' machines that have neither: the same class names, with only the members that clsDataStore
 ' calls, handing the SQL to SQLite through Microsoft.Data.Sqlite. The Access file is a SQLite file.
-Imports System.Text.RegularExpressions
 
 Public NotInheritable Class OleDbFactory
     Inherits DbProviderFactory
