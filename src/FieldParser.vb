@@ -161,6 +161,7 @@ Public Class FieldParser
                 ' Convert styles are 3 dd/mm/yy, 103 dd/mm/yyyy, 11 yy/mm/dd and 111 yyyy/mm/dd,
                 ' and then the slashes are swapped for the separator. For example, ddMMyyyy with
                 ' "-" gives Replace(Convert(varchar,D,103),'/','-'), which reads dd-mm-yyyy.
+                ' Styles 6 dd mon yy and 106 dd mon yyyy separate with spaces instead.
                 Select Case dateformat
 
                     Case edateformat.ddMMyy
@@ -172,9 +173,9 @@ Public Class FieldParser
                     Case edateformat.yyyyMMdd
                         lrturn = "Replace(Convert(varchar," + Fieldname + ",111),'/','" & seperator & "')"
                     Case edateformat.ddMMMyy
-                        lrturn = "Replace(Convert(varchar," + Fieldname + ",6),'/','" & seperator & "')"
+                        lrturn = "Replace(Convert(varchar," + Fieldname + ",6),' ','" & seperator & "')"
                     Case edateformat.ddMMMyyyy
-                        lrturn = "Replace(Convert(varchar," + Fieldname + ",106),'/','" & seperator & "')"
+                        lrturn = "Replace(Convert(varchar," + Fieldname + ",106),' ','" & seperator & "')"
 
                 End Select
 
@@ -219,20 +220,21 @@ Public Class FieldParser
                 End Select
 
             ElseIf il_dbtype = edbtype.Sql Then
+                ' A style applies only to a date, so the text is converted to datetime first.
                 Select Case dateformat
 
                     Case edateformat.ddMMyy
-                        lrturn = "Replace(Convert(varchar,'" + Value + "',3),'/','" & seperator & "')"
+                        lrturn = "Replace(Convert(varchar,Convert(datetime,'" + Value + "'),3),'/','" & seperator & "')"
                     Case edateformat.ddMMyyyy
-                        lrturn = "Replace(Convert(varchar,'" + Value + "',103),'/','" & seperator & "')"
+                        lrturn = "Replace(Convert(varchar,Convert(datetime,'" + Value + "'),103),'/','" & seperator & "')"
                     Case edateformat.yyMMdd
-                        lrturn = "Replace(Convert(varchar,'" + Value + "',11),'/','" & seperator & "')"
+                        lrturn = "Replace(Convert(varchar,Convert(datetime,'" + Value + "'),11),'/','" & seperator & "')"
                     Case edateformat.yyyyMMdd
-                        lrturn = "Replace(Convert(varchar,'" + Value + "',111),'/','" & seperator & "')"
+                        lrturn = "Replace(Convert(varchar,Convert(datetime,'" + Value + "'),111),'/','" & seperator & "')"
                     Case edateformat.ddMMMyy
-                        lrturn = "Replace(Convert(varchar,'" + Value + "',6),'/','" & seperator & "')"
+                        lrturn = "Replace(Convert(varchar,Convert(datetime,'" + Value + "'),6),' ','" & seperator & "')"
                     Case edateformat.ddMMMyyyy
-                        lrturn = "Replace(Convert(varchar,'" + Value + "',106),'/','" & seperator & "')"
+                        lrturn = "Replace(Convert(varchar,Convert(datetime,'" + Value + "'),106),' ','" & seperator & "')"
 
                 End Select
 

@@ -136,6 +136,8 @@ Public Class clsDataStore
             oTransaction = oConnection.BeginTransaction
 
         Catch ex As Exception
+            ' A connection that failed to open is not kept, so later calls open their own.
+            oConnection = Nothing
             Throw ex
         End Try
     End Sub
@@ -170,20 +172,26 @@ Public Class clsDataStore
 
     ''' <summary>
     ''' ConnectionState.Open is 1 and converts to True. Any failure to open returns False rather
-    ''' than throwing.
+    ''' than throwing. The check opens a connection of its own and closes it again.
     ''' </summary>
     Public Function IsDBServerConnected() As Boolean
 
+        Dim locConnection As DbConnection = Nothing
+
         Try
-            oConnection = wf_DBProvider.CreateConnection
+            locConnection = wf_DBProvider.CreateConnection
 
-            oConnection.ConnectionString = wf_connection()
-            oConnection.Open()
+            locConnection.ConnectionString = wf_connection()
+            locConnection.Open()
 
-            Return (oConnection.State)
+            Return (locConnection.State)
 
         Catch ex As Exception
             Return False
+        Finally
+            If Not IsNothing(locConnection) Then
+                locConnection.Dispose()
+            End If
         End Try
 
     End Function
@@ -197,7 +205,7 @@ Public Class clsDataStore
         Dim oComm As DbCommand = wf_DBProvider.CreateCommand
 
         Try
-            Dim autonumber As Integer
+            Dim autonumber As Long
             ' A non-Nothing connection is taken to be the open transaction's connection. loccon
             ' records that this call owns the connection and must close it.
             If IsNothing(oConnection) Then
@@ -217,7 +225,7 @@ Public Class clsDataStore
 
             ' @@IDENTITY is scoped to the connection, so it must run on the same connection,
             ' before the Finally block closes a locally opened one. If the insert produced no
-            ' identity value, the scalar is DBNull and the conversion to Integer throws.
+            ' identity value, the scalar is DBNull and the conversion to Long throws.
             oComm.CommandText = "SELECT @@IDENTITY"
             autonumber = oComm.ExecuteScalar()
             Return autonumber
@@ -553,16 +561,15 @@ Public Class clsDataStore
 
             locrows = oAdapter.Fill(locFillTable)
 
+            Return locFillTable
+        Catch ex As Exception
+            Throw ex
+        Finally
             If loccon Then
                 oConnection.Close()
                 oConnection.Dispose()
                 oConnection = Nothing
             End If
-
-            Return locFillTable
-        Catch ex As Exception
-            Throw ex
-        Finally
             oAdapter.Dispose()
             oComm.Dispose()
             ' The queued parameters are discarded after every SpFill, whether it succeeded or

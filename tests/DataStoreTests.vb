@@ -22,8 +22,11 @@ Public Class DataStoreTests
     Public Sub IsDBServerConnected_TrueOnlyWhenTheDatabaseExists(ByVal engine As String)
         Assert.True(wf_Store(engine).IsDBServerConnected)
         Dim missing As clsDataStore = wf_Store(engine)
+        Dim name As String = missing.Dbname
         missing.Dbname &= "-missing"
         Assert.False(missing.IsDBServerConnected)
+        missing.Dbname = name
+        Assert.Equal(3L, CLng(missing.GetSingleValue("SELECT COUNT(*) FROM Items")))
     End Sub
 
     <Fact>
@@ -102,6 +105,11 @@ Public Class DataStoreTests
         store.SpAddParameters("@low", 1)
         store.SpAddParameters("@high", 2)
         Assert.Equal({"a", "b"}, store.SpFill().AsEnumerable.Select(Function(row) row("Name")))
+        store.SpName = "Missing"
+        Assert.ThrowsAny(Of Exception)(Function() store.SpFill())
+        store.Dbname = fixture.NewStore(engine).Dbname
+        store.UpdateStatement("CREATE TABLE Items (Id INTEGER)")
+        Assert.Equal(0L, CLng(store.GetSingleValue("SELECT COUNT(*) FROM Items")))
     End Sub
 
     <Theory, InlineData("Access"), InlineData("Sql")>
@@ -119,6 +127,10 @@ Public Class DataStoreTests
         store.BeginTransaction()
         store.InsertStatement("INSERT INTO Items (Name, Qty) VALUES ('gone', 1)")
         store.RollbackTransaction()
+        Dim name As String = store.Dbname
+        store.Dbname &= "-missing"
+        Assert.ThrowsAny(Of Exception)(Sub() store.BeginTransaction())
+        store.Dbname = name
         Assert.Equal(0L, CLng(store.GetSingleValue("SELECT COUNT(*) FROM Items WHERE Name = 'gone'")))
     End Sub
 

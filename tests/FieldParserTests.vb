@@ -22,6 +22,7 @@ Public Class FieldParserTests
         Assert.Equal("Format(D,'dd-MM-yyyy')", parser.FormatDateField("D", FieldParser.edateformat.ddMMyyyy, "-"))
         parser.Dbtype = FieldParser.edbtype.Sql
         Assert.Equal("Replace(Convert(varchar,D,111),'/','.')", parser.FormatDateField("D", FieldParser.edateformat.yyyyMMdd, "."))
+        Assert.Equal("Replace(Convert(varchar,D,106),' ','-')", parser.FormatDateField("D", FieldParser.edateformat.ddMMMyyyy, "-"))
         Assert.Null(parser.FormatDateField("D", CType(99, FieldParser.edateformat), "."))
     End Sub
 
@@ -29,7 +30,7 @@ Public Class FieldParserTests
     Public Sub FormatDateValue_QuotesTheValue()
         Assert.Equal("Format('O''Day','yy/MM/dd')", parser.FormatDateValue("O'Day", FieldParser.edateformat.yyMMdd, "/"))
         parser.Dbtype = FieldParser.edbtype.Sql
-        Assert.Equal("Replace(Convert(varchar,'2024-01-31',3),'/','-')", parser.FormatDateValue("2024-01-31", FieldParser.edateformat.ddMMyy, "-"))
+        Assert.Equal("Replace(Convert(varchar,Convert(datetime,'2024-01-31'),3),'/','-')", parser.FormatDateValue("2024-01-31", FieldParser.edateformat.ddMMyy, "-"))
     End Sub
 
     <Fact>
