@@ -112,15 +112,9 @@ Public Class FieldParser
         Try
 
             If il_dbtype = edbtype.Access Then
-
-                Dim locCond As Integer = If(TrueCond = 0, 0, 1)
-
-                lrturn = "IIf(isnull(" + Fieldname + ") = True," & locCond & "," + Fieldname + ")"
+                lrturn = "IIf(isnull(" + Fieldname + ") = True," & If(TrueCond, 1, 0) & "," + Fieldname + ")"
             ElseIf il_dbtype = edbtype.Sql Then
-
-                Dim locCond As Integer = If(TrueCond = 0, 0, 1)
-
-                lrturn = "ISNULL(" + Fieldname + "," & locCond & ")"
+                lrturn = "ISNULL(" + Fieldname + "," & If(TrueCond, 1, 0) & ")"
             End If
 
             Return lrturn
