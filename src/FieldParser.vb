@@ -288,8 +288,6 @@ Public Class FieldParser
 
     Public Function DbDateAdd(ByVal dateinterval As eDateInterval, ByVal number As Double, ByVal value As String) As String
 
-        Dim lreturn As String = ""
-
         Try
             ' Access DateAdd takes the interval as a quoted string, and SQL Server takes a bare
             ' datepart keyword. Any type other than Access gets the SQL Server form.
@@ -407,8 +405,6 @@ Public Class FieldParser
     End Function
     Public Function ConvertToString(ByVal Fieldname As String, ByVal convertsize As Long) As String
 
-        Dim lreturn As String = Nothing
-
         Try
 
             If Me.il_dbtype = edbtype.Access Then
@@ -426,8 +422,6 @@ Public Class FieldParser
     End Function
 
     Public Function ConvertToInteger(ByVal Fieldname As String) As String
-        Dim lreturn As String = Nothing
-
         Try
             If Me.il_dbtype = edbtype.Access Then
                 ' Access CInt is 16-bit (-32768 to 32767) and rounds, while Cast as Int is 32-bit
@@ -443,8 +437,6 @@ Public Class FieldParser
     End Function
 
     Public Function ConvertToNumber(ByVal Fieldname As String, ByVal fldPrecision As Integer, ByVal fldScale As Integer) As String
-        Dim lreturn As String = Nothing
-
         Try
             If Me.il_dbtype = edbtype.Access Then
                 ' CDbl ignores fldPrecision and fldScale. On SQL Server, numeric(10,2) holds up to

@@ -531,7 +531,6 @@ Public Class clsDataStore
         Dim oAdapter As DbDataAdapter = wf_DBProvider.CreateDataAdapter
 
         Try
-            Dim locrows As Integer
             Dim locFillTable As New DataTable
 
             If IsNothing(oConnection) Then
@@ -559,7 +558,7 @@ Public Class clsDataStore
             End If
             oAdapter.SelectCommand = oComm
 
-            locrows = oAdapter.Fill(locFillTable)
+            oAdapter.Fill(locFillTable)
 
             Return locFillTable
         Catch ex As Exception
