@@ -506,10 +506,8 @@ Public Class clsDataStore
 
             locDrParameters = tblParameters.NewRow
 
-            ' DataTable column lookup ignores case, so these names reach the ParameterName and
-            ' ParameterValue columns.
-            locDrParameters("Parametername") = ParameterName
-            locDrParameters("Parametervalue") = ParameterValue
+            locDrParameters("ParameterName") = ParameterName
+            locDrParameters("ParameterValue") = ParameterValue
 
             tblParameters.Rows.Add(locDrParameters)
 
